@@ -22,7 +22,24 @@ Module HIDDLLInterface
     '----------------------------------- utility cluster ---------------------------------
     <DllImport("Dll/hiddll.dll")> Public Function hidGetVendorName(ByVal vendorNameBuffer As String, ByVal vendorNameBufferLength As Integer) As Integer
     End Function
-    <DllImport("Dll/hiddll.dll")> Public Function ConnectToHID(ByRef ownerForm As Form) As Boolean
+    Private changeCallback As hidDeviceChangeDelegate
+    Private pluggedCallback, unpluggedCallback As hidDeviceEventDelegate
+    Private readCallback As hidReadEventDelegate
+
+    Public Function ConnectToHID(ByRef ownerForm As Form) As Boolean
+        Dim reader As USBReader = DirectCast(ownerForm, USBReader)
+        changeCallback = AddressOf reader.OnChanged
+        pluggedCallback = AddressOf reader.OnPlugged
+        unpluggedCallback = AddressOf reader.OnUnplugged
+        readCallback = Sub(pHandle, pPnpDevIdx) reader.OnRead(pHandle)
+        hidSetDeviceChangeCallback(changeCallback)
+        hidSetDevicePluggedCallback(pluggedCallback)
+        hidSetDeviceUnpluggedCallback(unpluggedCallback)
+        hidSetReadNotifyCallback(readCallback)
+        isConnected = hidConnect(ownerForm.Handle.ToInt32())
+        Return isConnected
+    End Function
+    <DllImport("Dll/hiddll.dll")> Public Function hidConnect(ByVal pHostWin As Integer) As Boolean
     End Function
 
     ''' <summary>
@@ -34,7 +51,11 @@ Module HIDDLLInterface
 
     <DllImport("Dll/hiddll.dll")> Public Function hidGetProductID(ByVal pHandle As Integer) As Int16
     End Function
-    <DllImport("Dll/hiddll.dll")> Public Function DisconnectFromHID() As Boolean
+    Public Function DisconnectFromHID() As Boolean
+        isConnected = False
+        Return hidDisconnect()
+    End Function
+    <DllImport("Dll/hiddll.dll")> Public Function hidDisconnect() As Boolean
     End Function
 
     <DllImport("Dll/hiddll.dll")> Public Function hidGetHandle(ByVal vendorID As Int16, ByVal productID As Int16) As Integer

@@ -74,6 +74,10 @@ Partial Class USBReader
         Me.Button1.UseVisualStyleBackColor = True
         Me.Button1.Visible = False
         '
+        'timeSyncTimer
+        '
+        Me.timeSyncTimer.Interval = 60000
+        '
         'btnDisconnect
         '
         Me.btnDisconnect.Location = New System.Drawing.Point(618, 525)

@@ -202,6 +202,7 @@ Public Class USBReader
         ' Nothing here catches either failure.
         bwdChannelDataTimer.Interval = Long.Parse(Configuration.ConfigurationManager.AppSettings("bcdTimerInterval").ToString())
         bwdChannelDataTimer.Start()
+        timeSyncTimer.Start()
     End Sub
 
     Public Sub OnPlugged(ByVal pHandle As Integer)
@@ -516,7 +517,7 @@ Public Class USBReader
     End Sub
 
     Private Sub timeSyncTimer_Tick(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles timeSyncTimer.Tick
-
+        timeSync()
     End Sub
 
     Private Sub bwdChannelDataTimer_Tick(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles bwdChannelDataTimer.Tick
