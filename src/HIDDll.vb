@@ -20,7 +20,7 @@ Module HIDDLLInterface
     '----------------------------------- pnp/notify cluster --------- end ----------------
 
     '----------------------------------- utility cluster ---------------------------------
-    <DllImport("Dll/hiddll.dll")> Public Function hidGetVendorName(ByVal vendorNameBuffer As String, ByVal vendorNameBufferLength As Integer) As Integer
+    <DllImport("Dll/hiddll.dll")> Public Function hidGetVendorName(ByVal vendorNameBuffer As Text.StringBuilder, ByVal vendorNameBufferLength As Integer) As Integer
     End Function
     Private changeCallback As hidDeviceChangeDelegate
     Private pluggedCallback, unpluggedCallback As hidDeviceEventDelegate

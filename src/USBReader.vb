@@ -528,9 +528,9 @@ Public Class USBReader
             Dim BCDInterval As Integer = Integer.Parse(Configuration.ConfigurationManager.AppSettings("bcdInterval").ToString())
             Dim CurrentTime As Integer = DateTime.Now.Second()
             ' bcdInterval is in milliseconds. Dividing with / gives a Double, and assigning it to
-            ' Integer rounds to even: 5000 gives 5, 1500 gives 2, 600 gives 1, and 500 gives 0.
-            ' With 0, the Mod below throws, and the Catch only logs it.
-            BCDInterval = BCDInterval / 1000
+            ' Integer rounds to even: 5000 gives 5, 1500 gives 2 and 600 gives 1. Below that, it
+            ' is 1 second, as the Mod below needs a divisor other than 0.
+            BCDInterval = Math.Max(1, BCDInterval / 1000)
             Dim strHandle As Int32 = hidGetHandle(VendorID, ProductID)
             ' Returning here skips the availability check, so the status box is not updated while
             ' BCDFlag is False.
@@ -603,10 +603,9 @@ Public Class USBReader
         Dim queueRaw As New structRawdata
         Try
             queueRaw.rawdata = strRawData
-            ' The time round-trips through a string that Date.Parse reads with the current
-            ' culture. The parse only succeeds where that culture accepts this month-first
-            ' pattern.
-            queueRaw.createdTime = Date.Parse(Date.Now.ToString("MM/dd/yyy HH:mm:ss.fff"))
+            ' The time round-trips through a month-first string, written and read with the
+            ' invariant culture.
+            queueRaw.createdTime = Date.Parse(Date.Now.ToString("MM/dd/yyy HH:mm:ss.fff", Globalization.CultureInfo.InvariantCulture), Globalization.CultureInfo.InvariantCulture)
             PrintStringToRxData("Received Data from HUB-" & DateAndTime.Now.ToString & vbCrLf)
             PrintBufferToRxData(RxBuffer, 31)
             LogUtility.LogMessage("USB Reader", "Before Queue Call", LogUtility.LogLevel.Trace)

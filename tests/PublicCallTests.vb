@@ -29,6 +29,14 @@ Public Class PublicCallTests
         Assert.Equal("12/15/2026 10:55", Form.DeQueue().createdTime.ToString("MM/dd/yyyy HH:mm"))
         Assert.Null(Form.DeQueue().rawdata)
         Assert.Matches("Pass" & ShownTime & "\r\n$", Form.TxtRxData.Text)
+        Dim culture = Threading.Thread.CurrentThread.CurrentCulture
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("en-GB")
+        Try
+            Form.Enqueue("day first")
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = culture
+        End Try
+        Assert.Equal(New Date(2026, 12, 15), Form.DeQueue().createdTime.Date)
     End Sub
 
 End Class
