@@ -157,12 +157,12 @@ Public Class USBReader
     Public Const PKT_DEFAULT As Byte = 16
 
     ''' <summary>
-    ''' This value is written to BufferOut(6) and compared as &amp;H6 in WriteBwdChannelData. Keep
-    ''' the two in step.
+    ''' The command at BufferOut(BCD_PAYLOAD): SendTimeToHub writes it, and WriteBwdChannelData tests
+    ''' for it.
     ''' </summary>
     Public Const constTimeSyncCommand As Byte = 6
     ''' <summary>
-    ''' This matches the &amp;HA written as the packet type in SendTimeToHub.
+    ''' The packet type that SendTimeToHub writes.
     ''' </summary>
     Public Const constMsgTypeBCD As Byte = 10
     ''' <summary>
@@ -334,17 +334,17 @@ Public Class USBReader
             BCDMaterKey = objBackChannelDataFormatter.BCDMasterKey
             ' Zeroed again because the formatter's array has replaced the one zeroed above.
             BufferOut(0) = 0
-            ' A time-sync command (byte 6 equal to constTimeSyncCommand) gets its time bytes
-            ' refreshed with the current time just before sending.
-            If BufferOut(6) = &H6 Then
+            ' A time-sync command gets its time bytes refreshed with the current time just before
+            ' sending.
+            If BufferOut(BCD_PAYLOAD) = constTimeSyncCommand Then
                 overWriteCurrentTime()
             End If
 
             ' A zero command byte means the formatter returned nothing to send.
-            If BufferOut(6) <> 0 Then
+            If BufferOut(BCD_PAYLOAD) <> 0 Then
                 PrintStringToTxData("Data Sent to HUB" & vbCrLf)
                 ' Prints bytes 0 to 21, so the formatter's array needs at least 22 elements.
-                PrintBufferToTxData(BufferOut, (21))
+                PrintBufferToTxData(BufferOut, BufferOutSize)
                 ReturnStatus = hidWriteEx(VendorID, ProductID, BufferOut(0))
 
                 If ReturnStatus = True Then
@@ -440,15 +440,15 @@ Public Class USBReader
                 ' Bytes 4, 5 and 16 are not set here and keep whatever BufferOut last held. Byte
                 ' 16 is still printed below.
                 BufferOut(0) = &H0
-                BufferOut(PACKET_TYPE) = &HA
+                BufferOut(PACKET_TYPE) = constMsgTypeBCD
                 ' The network ID is converted to hex, a zero digit is appended, and the result is
                 ' parsed as hex, which shifts it four bits left. "5" gives "50", which is &H50 =
                 ' 80. "16" gives "100", which is 256, and Byte.Parse then throws
                 ' OverflowException. Only IDs 0 to 15 fit.
                 BufferOut(COMMAND) = Byte.Parse(CStr(CInt(Int16.Parse(Hex(networkID) & "0", System.Globalization.NumberStyles.AllowHexSpecifier))))
-                BufferOut(3) = &HF
+                BufferOut(BCD_DEVICE_ID) = &HF
 
-                BufferOut(6) = constTimeSyncCommand
+                BufferOut(BCD_PAYLOAD) = constTimeSyncCommand
                 overWriteCurrentTime()
                 BufferOut(15) = Byte.Parse(networkID)
 
