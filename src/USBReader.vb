@@ -325,13 +325,13 @@ Public Class USBReader
     Private Function WriteBwdChannelData() As Boolean
 
         Dim ReturnStatus As Boolean
-        Dim BCDMaterKey As Integer
+        Dim BCDMasterKey As Integer
         BufferOut(0) = 0
         Try
             Dim objBackChannelDataFormatter As New WPT_BackChannelDataComponent.BackChannelDataFormatter
             objBackChannelDataFormatter.HubAckWaitInterval = Integer.Parse(Configuration.ConfigurationManager.AppSettings("HubAckWaitInterval").ToString())
             BufferOut = objBackChannelDataFormatter.GetBackChannelData()
-            BCDMaterKey = objBackChannelDataFormatter.BCDMasterKey
+            BCDMasterKey = objBackChannelDataFormatter.BCDMasterKey
             ' Zeroed again because the formatter's array has replaced the one zeroed above.
             BufferOut(0) = 0
             ' A time-sync command gets its time bytes refreshed with the current time just before
@@ -384,12 +384,12 @@ Public Class USBReader
     Private Sub WriteFwdChannelDataFromQueue()
         Dim intCount As Integer
 
-        Dim rawdaata As New structRawdata
+        Dim rawdata As New structRawdata
         LogUtility.LogMessage("USB Reader", "Thread Start ************************************", LogUtility.LogLevel.Trace)
         ' Up to five items are taken per run. Extra iterations on an empty queue just return
         ' default values.
         For intCount = 0 To 4
-            rawdaata = DeQueue()
+            rawdata = DeQueue()
         Next
         LogUtility.LogMessage("USB Reader", "Thread End ************************************", LogUtility.LogLevel.Trace)
 
@@ -531,7 +531,7 @@ Public Class USBReader
             ' Integer rounds to even: 5000 gives 5, 1500 gives 2 and 600 gives 1. Below that, it
             ' is 1 second, as the Mod below needs a divisor other than 0.
             BCDInterval = Math.Max(1, BCDInterval / 1000)
-            Dim strHandle As Int32 = hidGetHandle(VendorID, ProductID)
+            Dim intHandle As Int32 = hidGetHandle(VendorID, ProductID)
             ' Returning here skips the availability check, so the status box is not updated while
             ' BCDFlag is False.
             If BCDFlag = False Then
@@ -544,8 +544,8 @@ Public Class USBReader
                 If CurrentTime Mod BCDInterval = 0 Then
                     LogUtility.LogMessage("USB Reader", "Before Calling Write", LogUtility.LogLevel.Information)
                     LogUtility.LogMessage("USB Reader", "hidGetItemCount" & hidGetItemCount.ToString(), LogUtility.LogLevel.Information)
-                    LogUtility.LogMessage("USB Reader", "hidGetInputReportLength" & hidGetInputReportLength(strHandle).ToString(), LogUtility.LogLevel.Information)
-                    LogUtility.LogMessage("USB Reader", "hidGetOutputReportLength" & hidGetOutputReportLength(strHandle).ToString(), LogUtility.LogLevel.Information)
+                    LogUtility.LogMessage("USB Reader", "hidGetInputReportLength" & hidGetInputReportLength(intHandle).ToString(), LogUtility.LogLevel.Information)
+                    LogUtility.LogMessage("USB Reader", "hidGetOutputReportLength" & hidGetOutputReportLength(intHandle).ToString(), LogUtility.LogLevel.Information)
                     WriteBwdChannelData()
                     LogUtility.LogMessage("USB Reader", "After Calling Write", LogUtility.LogLevel.Information)
                     clearTextBox()
