@@ -5,9 +5,6 @@ Namespace Global.WPT_BackChannelDataComponent
         Public SentStatusFlag As Integer
     End Class
 
-    Public Class BCDCommandBuilder
-    End Class
-
     ''' <summary>
     ''' Hands out the pending entries of the back-channel store (appSettings BCDFile) as 22-byte
     ''' packets for the hub. A line of the store is: device ID, command, Param1 to Param7,

@@ -26,8 +26,7 @@ Module HIDDLLInterface
     Private pluggedCallback, unpluggedCallback As hidDeviceEventDelegate
     Private readCallback As hidReadEventDelegate
 
-    Public Function ConnectToHID(ByRef ownerForm As Form) As Boolean
-        Dim reader As USBReader = DirectCast(ownerForm, USBReader)
+    Public Function ConnectToHID(ByVal reader As USBReader) As Boolean
         changeCallback = AddressOf reader.OnChanged
         pluggedCallback = AddressOf reader.OnPlugged
         unpluggedCallback = AddressOf reader.OnUnplugged
@@ -36,7 +35,7 @@ Module HIDDLLInterface
         hidSetDevicePluggedCallback(pluggedCallback)
         hidSetDeviceUnpluggedCallback(unpluggedCallback)
         hidSetReadNotifyCallback(readCallback)
-        isConnected = hidConnect(ownerForm.Handle.ToInt32())
+        isConnected = hidConnect(reader.Handle.ToInt32())
         Return isConnected
     End Function
     <DllImport("Dll/hiddll.dll")> Public Function hidConnect(ByVal pHostWin As Integer) As Boolean

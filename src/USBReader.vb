@@ -197,7 +197,7 @@ Public Class USBReader
     End Sub
 
     Private Sub Form1_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
-        Dim boolConnected As Boolean = ConnectToHID(Me)
+        ConnectToHID(Me)
         ' A missing key throws on ToString, and Timer.Interval takes an Integer of at least 1.
         ' Nothing here catches either failure.
         bwdChannelDataTimer.Interval = Long.Parse(Configuration.ConfigurationManager.AppSettings("bcdTimerInterval").ToString())
@@ -232,8 +232,6 @@ Public Class USBReader
     End Sub
 
     Public Sub OnChanged()
-        Dim myHandle As Integer
-        myHandle = hidGetHandle(VendorID, ProductID)
         ' Any device change re-enables read notification for whichever handle matches the hub IDs.
         hidSetReadNotify(hidGetHandle(VendorID, ProductID), True)
     End Sub
@@ -266,7 +264,7 @@ Public Class USBReader
         Dim ex As Exception
         Try
             For index = ASCLower To Length
-                resp_str.Append(ByteToHexString(Buffer(index)) & " ".ToString())
+                resp_str.Append(ByteToHexString(Buffer(index)) & " ")
             Next
         Catch ex
             Throw ex
@@ -280,7 +278,6 @@ Public Class USBReader
 
 
     Public Sub ProcessNodeToHostResponse()
-        Dim currentTime As Date = TimeOfDay
         PrintStringToRxData("Received Data from HUB-" & DateAndTime.Now.ToString & vbCrLf)
         ' 31 is the last index, so bytes 0 to 31 are shown and byte 32 is not.
         PrintBufferToRxData(RxBuffer, 31)
@@ -325,13 +322,11 @@ Public Class USBReader
     Private Function WriteBwdChannelData() As Boolean
 
         Dim ReturnStatus As Boolean
-        Dim BCDMasterKey As Integer
         BufferOut(0) = 0
         Try
             Dim objBackChannelDataFormatter As New WPT_BackChannelDataComponent.BackChannelDataFormatter
             objBackChannelDataFormatter.HubAckWaitInterval = Integer.Parse(Configuration.ConfigurationManager.AppSettings("HubAckWaitInterval").ToString())
             BufferOut = objBackChannelDataFormatter.GetBackChannelData()
-            BCDMasterKey = objBackChannelDataFormatter.BCDMasterKey
             ' Zeroed again because the formatter's array has replaced the one zeroed above.
             BufferOut(0) = 0
             ' A time-sync command gets its time bytes refreshed with the current time just before
@@ -384,12 +379,11 @@ Public Class USBReader
     Private Sub WriteFwdChannelDataFromQueue()
         Dim intCount As Integer
 
-        Dim rawdata As New structRawdata
         LogUtility.LogMessage("USB Reader", "Thread Start ************************************", LogUtility.LogLevel.Trace)
         ' Up to five items are taken per run. Extra iterations on an empty queue just return
         ' default values.
         For intCount = 0 To 4
-            rawdata = DeQueue()
+            DeQueue()
         Next
         LogUtility.LogMessage("USB Reader", "Thread End ************************************", LogUtility.LogLevel.Trace)
 
@@ -423,7 +417,6 @@ Public Class USBReader
     Private Sub SendTimeToHub()
         Try
             Dim objBackChannelDataFormatter As New WPT_BackChannelDataComponent.BackChannelDataFormatter
-            Dim objBCDCommandBuilder As New WPT_BackChannelDataComponent.BCDCommandBuilder
             Dim objBwdChannelData As New WPT_BackChannelDataComponent.BwdChannelData
             Dim lngCurrentHours, lngYear As Short
             ' Read before the connection check, so a missing key is caught and logged even with no
@@ -443,9 +436,9 @@ Public Class USBReader
                 BufferOut(PACKET_TYPE) = constMsgTypeBCD
                 ' The network ID is converted to hex, a zero digit is appended, and the result is
                 ' parsed as hex, which shifts it four bits left. "5" gives "50", which is &H50 =
-                ' 80. "16" gives "100", which is 256, and Byte.Parse then throws
+                ' 80. "16" gives "100", which is 256, and CByte then throws
                 ' OverflowException. Only IDs 0 to 15 fit.
-                BufferOut(COMMAND) = Byte.Parse(CStr(CInt(Int16.Parse(Hex(networkID) & "0", System.Globalization.NumberStyles.AllowHexSpecifier))))
+                BufferOut(COMMAND) = CByte(Int16.Parse(Hex(networkID) & "0", System.Globalization.NumberStyles.AllowHexSpecifier))
                 BufferOut(BCD_DEVICE_ID) = &HF
 
                 BufferOut(BCD_PAYLOAD) = constTimeSyncCommand
@@ -465,7 +458,7 @@ Public Class USBReader
 
                 If (FirstTimeSyncFlag) Then
                     PrintStringToTxData("Update Time Command Sent To Hub" & vbCrLf)
-                    PrintBufferToTxData(BufferOut, (16))
+                    PrintBufferToTxData(BufferOut, 16)
                     PrintStringToTxData(vbCrLf)
 
                     ' Sends the whole BufferOut array through its first element.
@@ -591,11 +584,11 @@ Public Class USBReader
     Private Sub clearTextBox()
         ' Once a box passes 25000 characters, the first 10000 are dropped. The cut can fall
         ' mid-line.
-        If TxtRxData.TextLength > (1000 * 25) Then
-            TxtRxData.Text = TxtRxData.Text.Remove(0, (1000 * (10)))
+        If TxtRxData.TextLength > 1000 * 25 Then
+            TxtRxData.Text = TxtRxData.Text.Remove(0, 1000 * 10)
         End If
-        If TxtTxData.TextLength > (1000 * 25) Then
-            TxtTxData.Text = TxtTxData.Text.Remove(0, (1000 * (10)))
+        If TxtTxData.TextLength > 1000 * 25 Then
+            TxtTxData.Text = TxtTxData.Text.Remove(0, 1000 * 10)
         End If
     End Sub
 
@@ -627,8 +620,7 @@ Public Class USBReader
         If queueFIFO.Count > 0 Then
             dequeueRawdata = queueFIFO.Dequeue
             If dequeueRawdata Is Nothing Then
-                Dim emptyrawdata As New structRawdata
-                Return emptyrawdata
+                Return New structRawdata
             Else
                 Return CType(dequeueRawdata, structRawdata)
             End If
